@@ -81,7 +81,7 @@ Public Class upgrades_auth_ad
         Dim ThisData As DataView = Nothing
 
         Dim dsADDomains As SqlDataSource = New SqlDataSource()
-        dsADDomains.ConnectionString = Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString
+        dsADDomains.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString
         Dim DTADDomains As New DataTable
 
         SQL = "SELECT  * "
@@ -192,7 +192,7 @@ Public Class upgrades_auth_ad
         HostName = ""
         Query = ""
 
-        Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
         connection.Open()
 
@@ -311,7 +311,7 @@ Public Class upgrades_auth_ad
 
         Try
 
-            Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             connection.Open()
 
             ' Has user been deleted?
