@@ -30,7 +30,7 @@ http {
 }
 CONF
 nginx -c "$run/nginx.conf" &
-until curl -sf -o /dev/null http://127.0.0.1:8080/ad.aspx; do sleep 1; done
+for i in $(seq 90); do curl -sf -o /dev/null http://127.0.0.1:8080/ad.aspx && break; sleep 1; done
 echo "Sign-in page: http://127.0.0.1:8080/ad.aspx"
 if [ "$1" = test ]; then
     dotnet build tests/Tests.vbproj -v q -nologo

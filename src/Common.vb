@@ -3,7 +3,7 @@ Namespace Passwordstate
     Public Class Common
 
         Public Shared Function ReturnCSSStyling() As String
-            Return "<style type=""text/css"">body{font-family:Arial,sans-serif;background:#f0f3f7;margin:40px}form{background:#fff;width:420px;margin:auto;padding:24px;border:1px solid #ccd}input,select{margin:4px 0;padding:4px}</style>"
+            Return "<style type=""text/css"">body{font-family:Arial,sans-serif;margin:40px}input,select{margin:4px}</style>"
         End Function
 
         Public Shared Function CheckNullByte(ByVal Value As Object) As String

@@ -47,7 +47,7 @@ Module Tests
     Function Send(ByVal Page As String, Optional ByVal Fields As String = "") As String
         Dim Request = CType(WebRequest.Create(Url), HttpWebRequest)
         Request.AllowAutoRedirect = False
-        Request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
+        Request.UserAgent = "Mozilla/5.0 Chrome/120" ' a browser, so that the page renders its scripts
         If Page IsNot Nothing Then
             For Each Hidden As Match In Regex.Matches(Page, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
                 If Not Fields.Contains(Hidden.Groups(1).Value & "=") Then Fields &= "&" & Hidden.Groups(1).Value & "=" & Uri.EscapeDataString(WebUtility.HtmlDecode(Hidden.Groups(2).Value))
