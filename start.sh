@@ -6,8 +6,8 @@ set -e
 cd "$(dirname "$0")"
 if [ "$1" = encrypt ]; then
     key=$(grep -o 'AESKey" value="[^"]*' src/web.config | cut -d'"' -f3 | base64 -d | od -An -tx1 | tr -d ' \n')
-    openssl rand 16 >/tmp/iv
-    { cat /tmp/iv; printf %s "$2" | openssl enc -aes-256-cbc -K "$key" -iv "$(od -An -tx1 /tmp/iv | tr -d ' \n')"; } | base64 -w0
+    iv=$(mktemp); openssl rand 16 >"$iv"
+    { cat "$iv"; printf %s "$2" | openssl enc -aes-256-cbc -K "$key" -iv "$(od -An -tx1 "$iv" | tr -d ' \n')"; } | base64 -w0
     echo; exit
 fi
 dotnet build src/App.vbproj -v q -nologo
