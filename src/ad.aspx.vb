@@ -192,39 +192,39 @@ Public Class upgrades_auth_ad
         HostName = ""
         Query = ""
 
-        Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+        Using connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
-        connection.Open()
+            connection.Open()
 
-        ' Test we can access the AD Domain - this query tests directly against the NETBIOS domain name entered into the Passworstate screen
-        HostName = ""
-        ' OLE DB parameters are positional, so the "?" placeholders bind in the order they are
-        ' added and the parameter name is ignored.
-        Query = "SELECT * FROM [ADDomains] WHERE (ADDomainNetBIOS = ?) ORDER BY DefaultDomain ASC"
+            ' Test we can access the AD Domain - this query tests directly against the NETBIOS domain name entered into the Passworstate screen
+            HostName = ""
+            ' OLE DB parameters are positional, so the "?" placeholders bind in the order they are
+            ' added and the parameter name is ignored.
+            Query = "SELECT * FROM [ADDomains] WHERE (ADDomainNetBIOS = ?) ORDER BY DefaultDomain ASC"
 
-        Dim command As OleDbCommand = New OleDbCommand(Query, connection)
-        command.Parameters.AddWithValue("@ADDomainNetBIOS", domain)
-        Dim reader As OleDbDataReader = command.ExecuteReader()
-        If reader.HasRows Then
-            ' Rows come back sorted by DefaultDomain ascending and each row overwrites the last,
-            ' so with several matches the row with the highest DefaultDomain wins.
-            Do While reader.Read()
-                LDAPAuthPath = reader("ADDomainLDAP")
-                HostName = reader("FQDN")
+            Dim command As OleDbCommand = New OleDbCommand(Query, connection)
+            command.Parameters.AddWithValue("@ADDomainNetBIOS", domain)
+            Dim reader As OleDbDataReader = command.ExecuteReader()
+            If reader.HasRows Then
+                ' Rows come back sorted by DefaultDomain ascending and each row overwrites the last,
+                ' so with several matches the row with the highest DefaultDomain wins.
+                Do While reader.Read()
+                    LDAPAuthPath = reader("ADDomainLDAP")
+                    HostName = reader("FQDN")
 
-                ' We might be using LDAPS, but we can increase the authentication type to Encryption for added security if we want, as the port connection will changes from 389 to 636 once this happens
-                If CInt(Session("BuildNo")) > CInt("8242") Then
-                    If reader("LDAP").ToString() = "False" Then
-                        AuthType = 2
-                        HostName = HostName + ":636"
+                    ' We might be using LDAPS, but we can increase the authentication type to Encryption for added security if we want, as the port connection will changes from 389 to 636 once this happens
+                    If CInt(Session("BuildNo")) > CInt("8242") Then
+                        If reader("LDAP").ToString() = "False" Then
+                            AuthType = 2
+                            HostName = HostName + ":636"
+                        End If
                     End If
-                End If
-            Loop
-        End If
-        reader.Dispose()
-        command.Dispose()
+                Loop
+            End If
+            reader.Dispose()
+            command.Dispose()
 
-        connection.Dispose()
+        End Using
 
         ' I store the LDAP path in the database so people do not need to know this information when configuring this page
         attributemode = "LDAP://" & HostName
@@ -241,6 +241,10 @@ Public Class upgrades_auth_ad
 
             Try
 
+                ' An empty password would bind with the server's own credentials, so it is refused
+                ' as a failed bind.
+                If Password.Text = "" Then Throw New UnauthorizedAccessException()
+
                 ' Bind to the native AdsObject to force authentication.
                 Dim Obj As Object = entry.NativeObject
 
@@ -254,6 +258,7 @@ Public Class upgrades_auth_ad
                 Search.PropertiesToLoad.Add("cn")
 
                 Dim SearchResults As SearchResult = Search.FindOne()
+                Search.Dispose()
 
                 ' A successful bind with no matching SAMAccountName is still refused.
                 If SearchResults Is Nothing Then
@@ -268,6 +273,7 @@ Public Class upgrades_auth_ad
                 AllowLogin = False
                 ErrorMessage = "Login failed - please check user name or password"
             End Try
+            entry.Dispose()
 
             If AllowLogin Then
                 HttpContext.Current.Session("UserID") = temp
@@ -311,32 +317,32 @@ Public Class upgrades_auth_ad
 
         Try
 
-            Dim connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-            connection.Open()
+            Using connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+                connection.Open()
 
-            ' Has user been deleted?
-            Query = "SELECT * FROM [UserAccounts] WHERE (UserID = ?)"
+                ' Has user been deleted?
+                Query = "SELECT * FROM [UserAccounts] WHERE (UserID = ?)"
 
-            Dim command2 As OleDbCommand = New OleDbCommand(Query, connection)
-            command2.Parameters.AddWithValue("@UserID", UserName)
-            Dim reader3 As OleDbDataReader = command2.ExecuteReader()
+                Dim command2 As OleDbCommand = New OleDbCommand(Query, connection)
+                command2.Parameters.AddWithValue("@UserID", UserName)
+                Dim reader3 As OleDbDataReader = command2.ExecuteReader()
 
-            If reader3.HasRows Then
-                While reader3.Read()
+                If reader3.HasRows Then
+                    While reader3.Read()
 
-                    ' Any row whose decrypted stored password equals the entered one allows the
-                    ' login.
-                    If Password = Passwordstate.Password.ExtractPasswordValue("UserAccounts", "UserID", UserName, "Password", Passwordstate.Crypto.AES_Decrypt(Passwordstate.Common.CheckNullByte(reader3("Password")))) Then
-                        AllowLogin = True
-                    End If
+                        ' Any row whose decrypted stored password equals the entered one allows the
+                        ' login.
+                        If Password = Passwordstate.Password.ExtractPasswordValue("UserAccounts", "UserID", UserName, "Password", Passwordstate.Crypto.AES_Decrypt(Passwordstate.Common.CheckNullByte(reader3("Password")))) Then
+                            AllowLogin = True
+                        End If
 
-                End While
-            End If
+                    End While
+                End If
 
-            reader3.Dispose()
-            command2.Dispose()
+                reader3.Dispose()
+                command2.Dispose()
 
-            connection.Dispose()
+            End Using
 
         Catch ex As System.Exception
 

@@ -8,6 +8,7 @@ Namespace System.DirectoryServices
     End Enum
 
     Public Class DirectoryEntry
+        Inherits System.ComponentModel.Component
         Private ReadOnly Host, UserName, Password As String
 
         Public Sub New(ByVal Path As String, ByVal UserName As String, ByVal Password As String, ByVal AuthenticationType As AuthenticationTypes)
@@ -20,10 +21,11 @@ Namespace System.DirectoryServices
             Return File.ReadAllLines(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../stubs/directory.txt")).Select(Function(l) l.Split(" "c)).Where(Function(a) a(0).Equals(Host, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        ' The bind: a wrong name or password throws, as a directory refuses it.
+        ' The bind: a wrong name or password throws, as a directory refuses it. An empty password
+        ' binds with the server's own credentials, as ADSI does, and succeeds.
         Public ReadOnly Property NativeObject As Object
             Get
-                If Not Accounts().Any(Function(a) a(1).Equals(UserName, StringComparison.OrdinalIgnoreCase) AndAlso a(2) = Password) Then
+                If Password <> "" AndAlso Not Accounts().Any(Function(a) a(1).Equals(UserName, StringComparison.OrdinalIgnoreCase) AndAlso a(2) = Password) Then
                     Throw New UnauthorizedAccessException("Logon failure: unknown user name or bad password.")
                 End If
                 Return Me
@@ -32,6 +34,7 @@ Namespace System.DirectoryServices
     End Class
 
     Public Class DirectorySearcher
+        Inherits System.ComponentModel.Component
         Private ReadOnly Entry As DirectoryEntry
         Public Property Filter As String
         Public ReadOnly Property PropertiesToLoad As New List(Of String)

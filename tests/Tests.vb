@@ -24,6 +24,7 @@ Module Tests
 
         Check("a directory account signs in", SignIn("CORP\", "jdoe", "Welcome#1") = "/upgrades/step2.aspx")
         Check("a wrong directory password is refused", SignIn("CORP\", "jdoe", "Welcome#2").Contains("Login failed - please check user name or password"))
+        Check("an empty directory password is refused", SignIn("CORP\", "jdoe", "").Contains("Login failed - please check user name or password"))
         Check("a name with a filter character signs in", SignIn("CORP\", "j(smith)", "Welcome#2") = "/upgrades/step2.aspx")
         Check("a domain with no LDAP path is refused", SignIn("LEGACY\", "jdoe", "Welcome#1").Contains("Login failed - error querying Active Directory"))
 
