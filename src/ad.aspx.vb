@@ -28,9 +28,8 @@ Public Class upgrades_auth_ad
 
         If Not Page.IsPostBack Then
 
-            ' The timeout is in minutes, so 1440 keeps the session alive for 24 hours. The string
-            ' is converted to an Integer.
-            Session.Timeout = "1440"
+            ' The timeout is in minutes, so 1440 keeps the session alive for 24 hours.
+            Session.Timeout = 1440
             litHead.Text = System.Environment.NewLine + Passwordstate.Common.ReturnCSSStyling()
 
             ShowDomains.Visible = True
@@ -76,8 +75,7 @@ Public Class upgrades_auth_ad
         Dim Text As String = ""
         Dim SQL As String = ""
 
-        Dim VarNothing As String = Nothing
-        Dim args As New DataSourceSelectArguments(VarNothing)
+        Dim args As New DataSourceSelectArguments(Nothing)
         Dim ThisData As DataView = Nothing
 
         Dim dsADDomains As SqlDataSource = New SqlDataSource()
@@ -166,7 +164,7 @@ Public Class upgrades_auth_ad
         ' authenticate just fine if you do not specify a domain name - this query doesn't always work in every domain because their might be a trust setup, so in those cases, our 'alternative' logon page allows you to specify a domain of which you want to authenticate against.
         Dim LDAPAuthPath As String = ""
         Dim NetBIOS As String = ""
-        Dim AuthType As Integer = 1                     ' 1 = Secure, 2 = use Encryption (ie. use LDAPS)
+        Dim AuthType As AuthenticationTypes = AuthenticationTypes.Secure   ' Secure, or Encryption (ie. use LDAPS)
         Dim HostName As String = ""
         Dim ErrorMessage As String = ""
         Dim attributemode As String = ""
@@ -213,9 +211,9 @@ Public Class upgrades_auth_ad
                     HostName = reader("FQDN")
 
                     ' We might be using LDAPS, but we can increase the authentication type to Encryption for added security if we want, as the port connection will changes from 389 to 636 once this happens
-                    If CInt(Session("BuildNo")) > CInt("8242") Then
+                    If CInt(Session("BuildNo")) > 8242 Then
                         If reader("LDAP").ToString() = "False" Then
-                            AuthType = 2
+                            AuthType = AuthenticationTypes.Encryption
                             HostName = HostName + ":636"
                         End If
                     End If
@@ -237,7 +235,7 @@ Public Class upgrades_auth_ad
             ' What is different with the code below is that we are not not logging into a specific domain, we are trying to log in using the credentials
             ' supplied by the user directly against a particular AD Domain (this AD can be in any Trusted domain as) under the Passwordstate page
 
-            Dim entry As New DirectoryEntry(attributemode, temp, Password.Text, CType(AuthType, System.DirectoryServices.AuthenticationTypes))
+            Dim entry As New DirectoryEntry(attributemode, temp, Password.Text, AuthType)
 
             Try
 
