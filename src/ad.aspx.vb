@@ -43,10 +43,7 @@ Public Class upgrades_auth_ad
 
     Sub QueryADDomains()
 
-        Dim ErrorMessage As String = ""
-        Dim ErrorCode As Integer = 0
         Dim DTADDomains As New DataTable
-        Dim Text As String = ""
 
         DTADDomains = QueryAllADDomains()
 
@@ -72,7 +69,6 @@ Public Class upgrades_auth_ad
 
     Public Shared Function QueryAllADDomains() As DataTable
 
-        Dim Text As String = ""
         Dim SQL As String = ""
 
         Dim args As New DataSourceSelectArguments(Nothing)
@@ -80,7 +76,6 @@ Public Class upgrades_auth_ad
 
         Dim dsADDomains As SqlDataSource = New SqlDataSource()
         dsADDomains.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString
-        Dim DTADDomains As New DataTable
 
         SQL = "SELECT  * "
         SQL += "FROM (SELECT ADDomainNetBIOS, DefaultDomain, "
@@ -163,21 +158,16 @@ Public Class upgrades_auth_ad
         ' Generally speaking, if a domain is registered in the Passwordstate website (ie. under System (main icon), Administration, ADDomains), then in most cases, we can
         ' authenticate just fine if you do not specify a domain name - this query doesn't always work in every domain because their might be a trust setup, so in those cases, our 'alternative' logon page allows you to specify a domain of which you want to authenticate against.
         Dim LDAPAuthPath As String = ""
-        Dim NetBIOS As String = ""
         Dim AuthType As AuthenticationTypes = AuthenticationTypes.Secure   ' Secure, or Encryption (ie. use LDAPS)
         Dim HostName As String = ""
         Dim ErrorMessage As String = ""
         Dim attributemode As String = ""
-        Dim attribute As String = ""
         Dim Query As String = ""
         Dim AllowLogin As Boolean = False
-        Dim SecurePwd As String = ""
 
         Dim domain As String = ""
         Dim username As String = ""
-        Dim DisplayName As String = ""
         Dim temp As String = ""
-        Dim FQDN As String = ""
 
         temp = LCase(UserID.SearchContext.SelectedItem.Text + UserID.Text)
 
@@ -187,7 +177,6 @@ Public Class upgrades_auth_ad
         username = tempArray(1)
         domain = tempArray(0)
 
-        HostName = ""
         Query = ""
 
         Using connection As OleDbConnection = New OleDbConnection("Provider=SQLNCLI11;" & System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
@@ -195,7 +184,6 @@ Public Class upgrades_auth_ad
             connection.Open()
 
             ' Test we can access the AD Domain - this query tests directly against the NETBIOS domain name entered into the Passworstate screen
-            HostName = ""
             ' OLE DB parameters are positional, so the "?" placeholders bind in the order they are
             ' added and the parameter name is ignored.
             Query = "SELECT * FROM [ADDomains] WHERE (ADDomainNetBIOS = ?) ORDER BY DefaultDomain ASC"
@@ -308,7 +296,6 @@ Public Class upgrades_auth_ad
     Public Shared Function AuthenticateUser(ByVal UserName As String, ByVal Password As String) As Boolean
 
         Dim Query As String = ""
-        Dim VerifiedPassword As String = ""
         Dim AllowLogin As Boolean = False
 
         Query = ""
