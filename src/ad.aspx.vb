@@ -62,8 +62,8 @@ Public Class upgrades_auth_ad
         DTADDomains.Dispose()
 
         ' The local item is always added last, even when no domains exist. Its value is empty.
-        Dim item2 = New SearchContextItem("Local Login Account\", "")
-        UserID.SearchContext.Items.Add(item2)
+        Dim LocalItem = New SearchContextItem("Local Login Account\", "")
+        UserID.SearchContext.Items.Add(LocalItem)
 
     End Sub
 
@@ -119,17 +119,17 @@ Public Class upgrades_auth_ad
 
     Protected Sub LogonButton2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LogonButton2.Click
 
-        Dim Domain As String = ""
+        Dim LoginName As String = ""
         Dim IsLocal As Boolean = False
 
         ' Each item's text ends in a backslash, so this gives context plus name. For example,
         ' "Local Login Account\" + "Admin" becomes "local login account\admin", and the Replace
         ' below leaves "admin".
-        Domain = LCase(UserID.SearchContext.SelectedItem.Text + UserID.Text)
+        LoginName = LCase(UserID.SearchContext.SelectedItem.Text + UserID.Text)
 
-        If Domain.Contains("local login account") Then
+        If LoginName.Contains("local login account") Then
             IsLocal = True
-            Domain = Domain.Replace("local login account\", "")
+            LoginName = LoginName.Replace("local login account\", "")
         End If
 
         If Not IsLocal Then
@@ -137,10 +137,10 @@ Public Class upgrades_auth_ad
         Else
             ' An empty password returns without any status message.
             If Not Password.Text = "" Then
-                If AuthenticateUser(Domain, Password.Text) Then
+                If AuthenticateUser(LoginName, Password.Text) Then
                     ' Local sign-ins store the bare lower-cased name, while directory sign-ins
                     ' store "domain\name".
-                    Session("UserID") = Domain
+                    Session("UserID") = LoginName
                     ' Passing True ends the response here, so nothing after the redirect runs.
                     HttpContext.Current.Response.Redirect("/upgrades/step2.aspx", True)
                 Else
@@ -161,21 +161,21 @@ Public Class upgrades_auth_ad
         Dim AuthType As AuthenticationTypes = AuthenticationTypes.Secure   ' Secure, or Encryption (ie. use LDAPS)
         Dim HostName As String = ""
         Dim ErrorMessage As String = ""
-        Dim attributemode As String = ""
+        Dim BindPath As String = ""
         Dim Query As String = ""
         Dim AllowLogin As Boolean = False
 
         Dim domain As String = ""
         Dim username As String = ""
-        Dim temp As String = ""
+        Dim LoginName As String = ""
 
-        temp = LCase(UserID.SearchContext.SelectedItem.Text + UserID.Text)
+        LoginName = LCase(UserID.SearchContext.SelectedItem.Text + UserID.Text)
 
         ' Strip out domain\username 
-        Dim tempArray As String()
-        tempArray = temp.Split("\")
-        username = tempArray(1)
-        domain = tempArray(0)
+        Dim LoginParts As String()
+        LoginParts = LoginName.Split("\")
+        username = LoginParts(1)
+        domain = LoginParts(0)
 
         Query = ""
 
@@ -213,17 +213,17 @@ Public Class upgrades_auth_ad
         End Using
 
         ' I store the LDAP path in the database so people do not need to know this information when configuring this page
-        attributemode = "LDAP://" & HostName
+        BindPath = "LDAP://" & HostName
 
         ' An empty path means no domain row matched. The bind itself uses the FQDN in
-        ' attributemode, not this path.
+        ' BindPath, not this path.
         If Not LDAPAuthPath = "" Then
 
             ' Code in this region I largely obtained from: http://support.microsoft.com/kb/315092
             ' What is different with the code below is that we are not not logging into a specific domain, we are trying to log in using the credentials
             ' supplied by the user directly against a particular AD Domain (this AD can be in any Trusted domain as) under the Passwordstate page
 
-            Dim entry As New DirectoryEntry(attributemode, temp, Password.Text, AuthType)
+            Dim entry As New DirectoryEntry(BindPath, LoginName, Password.Text, AuthType)
 
             Try
 
@@ -262,7 +262,7 @@ Public Class upgrades_auth_ad
             entry.Dispose()
 
             If AllowLogin Then
-                HttpContext.Current.Session("UserID") = temp
+                HttpContext.Current.Session("UserID") = LoginName
                 HttpContext.Current.Response.Redirect("/upgrades/step2.aspx", True)
             Else
                 Session("Authenticated") = ""
@@ -308,24 +308,24 @@ Public Class upgrades_auth_ad
                 ' Has user been deleted?
                 Query = "SELECT * FROM [UserAccounts] WHERE (UserID = ?)"
 
-                Dim command2 As OleDbCommand = New OleDbCommand(Query, connection)
-                command2.Parameters.AddWithValue("@UserID", UserName)
-                Dim reader3 As OleDbDataReader = command2.ExecuteReader()
+                Dim command As OleDbCommand = New OleDbCommand(Query, connection)
+                command.Parameters.AddWithValue("@UserID", UserName)
+                Dim reader As OleDbDataReader = command.ExecuteReader()
 
-                If reader3.HasRows Then
-                    While reader3.Read()
+                If reader.HasRows Then
+                    While reader.Read()
 
                         ' Any row whose decrypted stored password equals the entered one allows the
                         ' login.
-                        If Password = Passwordstate.Password.ExtractPasswordValue("UserAccounts", "UserID", UserName, "Password", Passwordstate.Crypto.AES_Decrypt(Passwordstate.Common.CheckNullByte(reader3("Password")))) Then
+                        If Password = Passwordstate.Password.ExtractPasswordValue("UserAccounts", "UserID", UserName, "Password", Passwordstate.Crypto.AES_Decrypt(Passwordstate.Common.CheckNullByte(reader("Password")))) Then
                             AllowLogin = True
                         End If
 
                     End While
                 End If
 
-                reader3.Dispose()
-                command2.Dispose()
+                reader.Dispose()
+                command.Dispose()
 
             End Using
 
